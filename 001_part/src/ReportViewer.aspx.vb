@@ -1,0 +1,4 @@
+Public Partial Class ReportViewer
+    Inherits System.Web.UI.Page
+
+End Class
