@@ -362,12 +362,13 @@ Partial Public Class Readings
 
             Response.Write(stringWrite.ToString())
 
-            ' Ends the response so no other page markup follows the grid HTML in the file.
+            ' Ends the response so no other page markup follows the grid HTML in the file. Its
+            ' ThreadAbortException passes the Catch below, so it is not logged as an error.
             Response.End()
 
             globalObject.Log("exit Export_Button_Click()", "WGRWebApp", ModuleName)
 
-        Catch ex As Exception
+        Catch ex As Exception When Not TypeOf ex Is Threading.ThreadAbortException
 
             globalObject.WriteToEventLog(ex.Message, EventLogEntryType.Error)
             globalObject.Log(ex.Message, "WGRWebApp", ModuleName)
