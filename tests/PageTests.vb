@@ -35,6 +35,16 @@ Public Class PageTests
         Next
     End Sub
 
+    ' Readings.aspx posted back as a click on the button posts it.
+    Private Function PostBack(ByVal client As WebClient, ByVal page As String, ByVal button As String, ByVal caption As String) As String
+        Dim form As New Specialized.NameValueCollection
+        For Each field As Match In Regex.Matches(page, "name=""(__\w+)"" id=""\w+"" value=""([^""]*)""")
+            form.Add(field.Groups(1).Value, field.Groups(2).Value)
+        Next
+        form.Add("ctl00$ContentPlaceHolder1$" & button, caption)
+        Return Text.Encoding.UTF8.GetString(client.UploadValues(Site & "Readings.aspx", form))
+    End Function
+
     Private Sub ClearNodes()
         Execute("DELETE FROM NodeSettings; DELETE FROM Readings_Current; DELETE FROM Readings_EngValue")
     End Sub
@@ -69,11 +79,15 @@ Public Class PageTests
         WriteNode(7, "BINARY-T/F", "", 1, 0, 1, "", "")
         WriteNode(8, "BINARY-O/O", "", 1, 0, 0, "", "")
         WriteNode(9, "BINARY-A/I", "", 1, 0, -1, "", "")
-        Dim page = New WebClient().DownloadString(Site & "Readings.aspx")
-        For Each expected In {"1|LightPink|5.00|Error", "2|LightYellow|3.000|Verify", "3|White|3.00|OK", "4|PeachPuff|7.3|Lower Ctl Limit",
-                              "5|PeachPuff|1235|Upper Ctl Limit", "6|LightGrey||Inactive", "7|White|TRUE|OK", "8|White|OFF|OK", "9|White|INACTIVE|OK"}
-            Dim row = Regex.Match(page, "<tr style=""background-color:(\w+);"">\s*<td>" & expected.Split("|"c)(0) & "</td>.*?lblReading_\d+"">(.*?)</span>.*?lblError_\d+"">(.*?)</span>", RegexOptions.Singleline)
-            Assert.Equal(expected, expected.Split("|"c)(0) & "|" & row.Groups(1).Value & "|" & row.Groups(2).Value & "|" & row.Groups(3).Value)
+        Dim client As New WebClient()
+        Dim page = client.DownloadString(Site & "Readings.aspx")
+        ' The same rows again after a postback, here a click on the alarm button.
+        For Each shown In {page, PostBack(client, page, "Button1", "Alarm Status")}
+            For Each expected In {"1|LightPink|5.00|Error", "2|LightYellow|3.000|Verify", "3|White|3.00|OK", "4|PeachPuff|7.3|Lower Ctl Limit",
+                                  "5|PeachPuff|1235|Upper Ctl Limit", "6|LightGrey||Inactive", "7|White|TRUE|OK", "8|White|OFF|OK", "9|White|INACTIVE|OK"}
+                Dim row = Regex.Match(shown, "<tr style=""background-color:(\w+);"">\s*<td>" & expected.Split("|"c)(0) & "</td>.*?lblReading_\d+"">(.*?)</span>.*?lblError_\d+"">(.*?)</span>", RegexOptions.Singleline)
+                Assert.Equal(expected, expected.Split("|"c)(0) & "|" & row.Groups(1).Value & "|" & row.Groups(2).Value & "|" & row.Groups(3).Value)
+            Next
         Next
     End Sub
 
@@ -104,13 +118,8 @@ Public Class PageTests
         Dim client As New WebClient()
         Dim page = client.DownloadString(Site & "Readings.aspx")
         Assert.DoesNotContain("<td>11</td>", page)
-        Dim form As New Specialized.NameValueCollection
-        For Each field As Match In Regex.Matches(page, "name=""(__\w+)"" id=""\w+"" value=""([^""]*)""")
-            form.Add(field.Groups(1).Value, field.Groups(2).Value)
-        Next
-        form.Add("ctl00$ContentPlaceHolder1$Export_Button", "Export to Excel")
         Dim logged = IO.File.ReadAllLines(LogFile).Length
-        Dim file = Text.Encoding.UTF8.GetString(client.UploadValues(Site & "Readings.aspx", form))
+        Dim file = PostBack(client, page, "Export_Button", "Export to Excel")
         Assert.Equal("attachment;filename=FileName.xls", client.ResponseHeaders("content-disposition"))
         Assert.Equal("application/vnd.xls", client.ResponseHeaders("Content-Type"))
         Assert.Equal(12, Regex.Matches(file, "<td>\d+</td><td>Node \d+</td>").Count)

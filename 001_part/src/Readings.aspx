@@ -2,7 +2,7 @@
 <asp:Content ContentPlaceHolderID="ContentPlaceHolder1" runat="server">
     <p><asp:Button ID="Button1" runat="server" Text="Alarm Status" />
         <asp:Button ID="Export_Button" runat="server" Text="Export to Excel" /></p>
-    <asp:GridView ID="GridView1" runat="server" DataSourceID="wgrdata" AllowPaging="true" AutoGenerateColumns="false">
+    <asp:GridView ID="GridView1" runat="server" DataSourceID="wgrdata" AllowPaging="true" EnableViewState="false" AutoGenerateColumns="false">
         <Columns>
             <asp:BoundField DataField="NodeID" HeaderText="Node" />
             <asp:BoundField DataField="NodeName" HeaderText="Name" />

@@ -280,8 +280,8 @@ Partial Public Class Readings
     End Function
 
     Private Function GetDuplicateData() As Boolean
-        Dim EndTime As String
-        Dim FromTime As String = Now.AddDays(-2)
+        Dim EndTime As Date
+        Dim FromTime As Date = Now.AddDays(-2)
         EndTime = Now
 
         Try
@@ -292,42 +292,43 @@ Partial Public Class Readings
             Dim index As Integer = 0
 
             Dim command As SqlClient.SqlCommand
-            Dim oConn As New SqlConnection(connectionString)
+            Using oConn As New SqlConnection(connectionString)
 
 
-            For index = 0 To NodeIDList.Count - 1
-                ' One SELECT per node is joined with UNION ALL. Each one groups that node's
-                ' nonzero readings from the last two days by value and keeps at most two groups,
-                ' so a node returns 0, 1 or 2 rows. An empty node list leaves the SQL empty, and
-                ' the error is logged.
-                strSQL.Append("select distinct TOP(2) count(*) datacount , nodeid, Reading  from dbo.Readings_EngValue where  timestamp between @FromTime and @EndTime and nodeID=@NodeID" & index & " and Reading<>'0.0' group by Nodeid,Reading ")
-                If index < NodeIDList.Count - 1 Then
-                    strSQL.Append(" union all ")
-                End If
-            Next
+                For index = 0 To NodeIDList.Count - 1
+                    ' One SELECT per node is joined with UNION ALL. Each one groups that node's
+                    ' nonzero readings from the last two days by value and keeps at most two groups,
+                    ' so a node returns 0, 1 or 2 rows. An empty node list leaves the SQL empty, and
+                    ' the error is logged.
+                    strSQL.Append("select distinct TOP(2) count(*) datacount , nodeid, Reading  from dbo.Readings_EngValue where  timestamp between @FromTime and @EndTime and nodeID=@NodeID" & index & " and Reading<>'0.0' group by Nodeid,Reading ")
+                    If index < NodeIDList.Count - 1 Then
+                        strSQL.Append(" union all ")
+                    End If
+                Next
 
 
-            oConn.Open()
-            command = New SqlCommand(strSQL.ToString, oConn)
-            command.Parameters.AddWithValue("@FromTime", FromTime)
-            command.Parameters.AddWithValue("@EndTime", EndTime)
-            For index = 0 To NodeIDList.Count - 1
-                command.Parameters.AddWithValue("@NodeID" & index, NodeIDList(index))
-            Next
-            Dim oDataReader As SqlDataReader
-            oDataReader = command.ExecuteReader()
-            Dim NodeCount As Integer = 0
-            Do While oDataReader.Read
-                ' The first row for a node stores 1 and a second row raises it to 2. So 1 means
-                ' only one distinct nonzero value was seen in two days, and a node with no rows is
-                ' never added.
-                If ServerNodeDetails.ContainsKey(oDataReader(1)) Then
-                    ServerNodeDetails.Item(oDataReader(1)) = 2
-                Else
-                    ServerNodeDetails.Add(oDataReader(1), 1)
-                End If
-            Loop
-            oConn.Close()
+                oConn.Open()
+                command = New SqlCommand(strSQL.ToString, oConn)
+                command.Parameters.AddWithValue("@FromTime", FromTime)
+                command.Parameters.AddWithValue("@EndTime", EndTime)
+                For index = 0 To NodeIDList.Count - 1
+                    command.Parameters.AddWithValue("@NodeID" & index, NodeIDList(index))
+                Next
+                Dim oDataReader As SqlDataReader
+                oDataReader = command.ExecuteReader()
+                Dim NodeCount As Integer = 0
+                Do While oDataReader.Read
+                    ' The first row for a node stores 1 and a second row raises it to 2. So 1 means
+                    ' only one distinct nonzero value was seen in two days, and a node with no rows is
+                    ' never added.
+                    If ServerNodeDetails.ContainsKey(oDataReader(1)) Then
+                        ServerNodeDetails.Item(oDataReader(1)) = 2
+                    Else
+                        ServerNodeDetails.Add(oDataReader(1), 1)
+                    End If
+                Loop
+                oConn.Close()
+            End Using
 
         Catch ex As Exception
             globalObject.Log("GetDuplicateData() Error;" & ex.Message, "WGRWebApp", "Default.aspx.vb")
