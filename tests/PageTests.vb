@@ -10,7 +10,7 @@ Public Class PageTests
     Private Const Site As String = "http://localhost:8080/"
     Private Const WGRData As String = "Data Source=localhost;Initial Catalog=WGRData;User ID=wgr;Password=wgr"
     Private ReadOnly Fresh As String = Now.AddMinutes(-5).ToString("yyyy-MM-dd HH:mm:ss")
-    Private ReadOnly LogFile As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../001_part/src/App_Data/WGRWebApp.log")
+    Private ReadOnly LogFile As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../src/App_Data/WGRWebApp.log")
 
     Private Sub Execute(ByVal sql As String, ByVal ParamArray values() As Object)
         Using connection As New SqlConnection(WGRData)
