@@ -90,8 +90,8 @@ Partial Public Class Readings
 
 
     Protected Sub GridView1_RowCreated(sender As Object, e As GridViewRowEventArgs) Handles GridView1.RowCreated
-        Dim Nodereading As Object
-        Dim PreCision As Integer
+        Dim NodeDelta As Object
+        Dim Precision As Integer
         Dim NodeDetail As String = ""
         If e.Row.RowType = DataControlRowType.DataRow Then
             If DataBinder.Eval(e.Row.DataItem, "Errors") Is Nothing Then ' no data skip the node 
@@ -141,8 +141,8 @@ Partial Public Class Readings
             End If
             ' A node missing from NodeList leaves Precision at 0, so its reading shows as a whole
             ' number.
-            PreCision = 0
-            Nodereading = GetNodeIDDelta(DataBinder.Eval(e.Row.DataItem, "NodeID"), PreCision, NodeDetail)  'Delta of the requested nodes  
+            Precision = 0
+            NodeDelta = GetNodeIDDelta(DataBinder.Eval(e.Row.DataItem, "NodeID"), Precision, NodeDetail)  'Delta of the requested nodes  
 
             If NodeDetail = "BINARY-T/F" Then
                 myLabel = CType(e.Row.FindControl("lblReading"), Label)
@@ -173,23 +173,23 @@ Partial Public Class Readings
                         myLabel.Text = "INACTIVE"
                     End If
                 End If
-            ElseIf PreCision <> -1 Then
+            ElseIf Precision <> -1 Then
                 myLabel = CType(e.Row.FindControl("lblReading"), Label)
                 If myLabel IsNot Nothing Then
-                    myLabel.Text = FormatNumber(DataBinder.Eval(e.Row.DataItem, "Reading"), PreCision)
+                    myLabel.Text = FormatNumber(DataBinder.Eval(e.Row.DataItem, "Reading"), Precision)
                 End If
-            ElseIf Nodereading > 999 Then
+            ElseIf NodeDelta > 999 Then
                 myLabel = CType(e.Row.FindControl("lblReading"), Label)
                 If myLabel IsNot Nothing Then
                     myLabel.Text = CInt(DataBinder.Eval(e.Row.DataItem, "Reading"))
                 End If
-            ElseIf Nodereading > 99 Then
+            ElseIf NodeDelta > 99 Then
                 myLabel = CType(e.Row.FindControl("lblReading"), Label)
                 If myLabel IsNot Nothing Then
                     myLabel.Text = FormatNumber(DataBinder.Eval(e.Row.DataItem, "Reading"), 1)
                 End If
 
-            ElseIf Nodereading > 9 Then
+            ElseIf NodeDelta > 9 Then
                 myLabel = CType(e.Row.FindControl("lblReading"), Label)
                 If myLabel IsNot Nothing Then
                     myLabel.Text = FormatNumber(DataBinder.Eval(e.Row.DataItem, "Reading"), 2)
