@@ -29,10 +29,6 @@ Partial Public Class Readings
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
 
-        Dim connectionString As String = ConfigurationManager.ConnectionStrings("WGRDataConnectionString").ConnectionString
-        Dim strSQL As String = ""
-        Dim dataRetrieved As Integer = 0
-
         'Get Node Info
         globalObject.Log("Enter Page_Load()", "WGRWebApp", "Default.aspx.vb")
 
@@ -316,7 +312,6 @@ Partial Public Class Readings
                 Next
                 Dim oDataReader As SqlDataReader
                 oDataReader = command.ExecuteReader()
-                Dim NodeCount As Integer = 0
                 Do While oDataReader.Read
                     ' The first row for a node stores 1 and a second row raises it to 2. So 1 means
                     ' only one distinct nonzero value was seen in two days, and a node with no rows is
